@@ -323,7 +323,7 @@ Partial Public Class Calculator
 
     Public Class ChartOrangeData
         Public CalibrationLine As New GraphLine
-        Public CalibrationPoints As New GraphPoint
+        Public CalibrationPoints As New GraphPoints
     End Class
 
     Public Class GraphsData

@@ -1,6 +1,34 @@
 Public Class CalculatorTests
     Private Const U As Double = RunBuilder.U
 
+    ' Job 1: Green and Yellow on Ct = 40 − 3.32·lg C, Orange on Ct = 38 − 3.4·lg C.
+    <Fact>
+    Public Sub CalibratorsGiveAChartAndTheRunFiguresPerChannel()
+        Dim result = New RunBuilder().Reagent("Ksg1", 23.4, 23.4, 21.0).Reagent("Ksg1", 23.4, 23.4, 21.0).
+            Reagent("Ksg2", 30.04, 30.04, 27.8).Reagent("Ksg2", 30.04, 30.04, 27.8).Calculate()
+
+        Assert.Equal(E_RunStatus.RunOK, result.RunStatus)
+        For Each channel In {("Green", -3.32, 40.0, 1.001), ("Yellow", -3.32, 40.0, 1.001), ("Orange", -3.4, 38.0, 0.968)}
+            Dim chart = result.Graphs("Chart" & channel.Item1).Components
+            Dim line = CType(chart("CalibrationLine"), GraphComponents.GraphLine)
+            Assert.Equal(channel.Item2, line.K, 9)
+            Assert.Equal(channel.Item3, line.B, 9)
+            Assert.Equal(4, CType(chart("CalibrationPoints"), GraphComponents.GraphPoints).Points.Count)
+            Dim figures = result.AdditionalMixResults("Mix1").ChannelResults(channel.Item1).Results
+            Assert.Equal(channel.Item2, figures("K"))
+            Assert.Equal(channel.Item3, figures("B"))
+            Assert.Equal(channel.Item4, figures("Efficiency"))
+            Assert.Equal(1.0, figures("Corrcoef"))
+        Next
+        Dim points = CType(result.Graphs("ChartOrange").Components("CalibrationPoints"), GraphComponents.GraphPoints).Points
+        Assert.Equal({5.0, 5.0, 3.0, 3.0}, points.Select(Function(p) p.X))
+        Assert.Equal({21.0, 21.0, 27.8, 27.8}, points.Select(Function(p) p.Y))
+        For Each calibrator In result.ReagentResults("Ksg1").Concat(result.ReagentResults("Ksg2"))
+            Assert.False(calibrator.TestResults("ResMl").IsError)
+            Assert.Equal("ControlOKMessageEng", calibrator.TestResults("ResLg").ErrorMessage1)
+        Next
+    End Sub
+
     ' Job 3
     <Fact>
     Public Sub RunWithoutDeterminedCtFailsWithNoData()
