@@ -41,4 +41,22 @@ Public Class CalculatorTests
         Assert.Empty(result.ReagentResults)
         Assert.Empty(result.SamplesResults)
     End Sub
+
+    ' Job 9: the start, on the shipped run file.
+    <Fact>
+    Public Sub HostRunsTheRunFileThroughThePlugIn()
+        Dim output As New IO.StringWriter, original = Console.Out
+        Console.SetOut(output)
+        Try
+            Assert.Equal(0, Host.Program.Main({IO.Path.Combine(AppContext.BaseDirectory, "run.json")}))
+        Finally
+            Console.SetOut(original)
+        End Try
+
+        Dim lines = output.ToString().Split(Environment.NewLine)
+        Assert.Equal("Run: RunOK; ; ", lines(0))
+        Assert.Subset(lines.ToHashSet(), New HashSet(Of String) From {"Ksg1 2", "Ksg2 2", "Kminus 1", "Bminus 1", "PC1 1", "Sample 4",
+            "  ResMl: Less 7, error False; ; ", "Mix1 Orange: B 40.1, Efficiency 0.988, K -3.35, Corrcoef 0.9999",
+            "ChartOrange: K -3.35, B 40.1; points (5, 23.4) (5, 23.3) (3, 30) (3, 30.1)"})
+    End Sub
 End Class
