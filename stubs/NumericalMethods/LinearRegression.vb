@@ -4,8 +4,8 @@
 Namespace Approximation
 
     ''' <summary>
-    ''' The least-squares line y = Intercept + Slope·x and Pearson's r of the points added. With
-    ''' fewer than two points all three are 0.
+    ''' The least-squares line y = Intercept + Slope·x and Pearson's r of the points added. When
+    ''' the points do not span two different x values, the line is undetermined and all three are 0.
     ''' </summary>
     Public Class LinearRegression
         Private ReadOnly xs As New List(Of Double)
@@ -30,14 +30,18 @@ Namespace Approximation
 
         Public ReadOnly Property CorrelationCoefficient As Double
             Get
-                If xs.Count < 2 Then Return 0.0
+                If Undetermined() Then Return 0.0
                 Return Correlation.Pearson(xs, ys)
             End Get
         End Property
 
         Private Function Line() As (A As Double, B As Double)
-            If xs.Count < 2 Then Return (0.0, 0.0)
+            If Undetermined() Then Return (0.0, 0.0)
             Return Fit.Line(xs.ToArray(), ys.ToArray())
+        End Function
+
+        Private Function Undetermined() As Boolean
+            Return xs.Distinct().Count() < 2
         End Function
     End Class
 

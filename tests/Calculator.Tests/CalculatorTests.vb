@@ -60,6 +60,18 @@ Public Class CalculatorTests
         Assert.Equal(Double.NaN, sample.AdditionalResults("ResY_CMV"))
     End Sub
 
+    ' Job 2: calibrators at one concentration give no calibration line.
+    <Fact>
+    Public Sub CalibratorsAtOneConcentrationFailTheRun()
+        Dim result = New RunBuilder().Reagent("Ksg1", 23.4, 23.4, 21.0).Reagent("Ksg1", 23.4, 23.4, 21.0).Calculate()
+
+        Assert.Equal(E_RunStatus.CommonFail, result.RunStatus)
+        Assert.Equal("CalibratorsFailureMessageEng", result.ErrorMessage1)
+        For Each calibrator In result.ReagentResults("Ksg1")
+            AssertResult(calibrator.TestResults("ResMl"), True, "CalibratorFailureMessageEng")
+        Next
+    End Sub
+
     ' Job 2: the first failing test of slope, correlation, low and high efficiency is reported,
     ' and a failing channel is not hidden by the channels after it.
     <Theory>
