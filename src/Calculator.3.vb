@@ -313,8 +313,8 @@ Partial Public Class Calculator
                 For Each channel As ChannelData In point.All.Values
                     ' The threshold is looked up by channel name only, so one minimum applies to
                     ' that channel in every mix. A Ct equal to the minimum is discarded too. A
-                    ' determined Ct on a channel with no entry throws KeyNotFoundException.
-                    If channel IsNot Nothing AndAlso IsCtDetermined(channel.Ct) AndAlso channel.Ct <= minCt(channel.Info.Name) Then
+                    ' channel with no entry is left unfiltered.
+                    If channel IsNot Nothing AndAlso IsCtDetermined(channel.Ct) AndAlso minCt.ContainsKey(channel.Info.Name) AndAlso channel.Ct <= minCt(channel.Info.Name) Then
                         ' Positive infinity makes IsCtDetermined return False from here on.
                         channel.Ct = Double.PositiveInfinity
                         res = True

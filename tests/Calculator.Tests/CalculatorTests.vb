@@ -99,6 +99,10 @@ Public Class CalculatorTests
 
         AssertResult(result.ReagentResults("Kminus")(0).TestResults("ResMl"), False, "ControlOKMessageEng")
         AssertResult(result.ReagentResults("Kminus")(1).TestResults("ResMl"), True, "ContaminationMessageEng (Glob+)")
+
+        ' A channel that the setting does not name is left unfiltered.
+        result = New RunBuilder().Setting("MinCtParam", "Green=5; Yellow=6").Calibrated().Reagent("Kminus", 5.0, 6.0, 7.0).Calculate()
+        AssertResult(result.ReagentResults("Kminus")(0).TestResults("ResMl"), False, "ContaminationMessageEng (VKO+)")
     End Sub
 
     ' Job 4 with job 3: the filter runs before the run is checked for data.
