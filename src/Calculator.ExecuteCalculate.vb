@@ -119,7 +119,7 @@ Partial Public Class Calculator
         End If
         ' The keys must match GetLabel output ("mix.channel") for every channel of the Bminus
         ' data.
-        stateMapB.Add(tagArray(0), New ChannelCheckParam(0.0, 0.0, validCtState))
+        stateMapB.Add(tagArray(tagVkoGroup1Index), New ChannelCheckParam(0.0, 0.0, validCtState))
         ' Orange has ctMin = ctMax = CVKO, so with Group2 samples it passes only when Ct is at or
         ' below CVKO. An undetermined or later Ct fails.
         If (0 = (bmStatus And BiomaterialStatus.Group2)) Then
@@ -127,9 +127,9 @@ Partial Public Class Calculator
         Else
             validCtState = CtState.Low
         End If
-        stateMapB.Add(tagArray(2), New ChannelCheckParam(SerieValues.CVKO, SerieValues.CVKO, validCtState))
+        stateMapB.Add(tagArray(tagVkoGroup2Index), New ChannelCheckParam(SerieValues.CVKO, SerieValues.CVKO, validCtState))
         ' Yellow must never show a Ct in a Bminus control, whatever the biomaterial.
-        stateMapB.Add(tagArray(1), New ChannelCheckParam(0.0, 0.0, CtState.NotDetermined))
+        stateMapB.Add(tagArray(tagSpecIndex), New ChannelCheckParam(0.0, 0.0, CtState.NotDetermined))
         'расчет массива отрицательных контролей групп В-
         endResults.Reagents.Bminus = New EndResultData(FilteredRunResults.Reagents.Bminus.Length - 1) {}
         ' Bminus, PC1 and Samples must be non-null here. Only Kminus is optional.
@@ -473,8 +473,8 @@ Partial Public Class Calculator
         Next
         ' If both Orange and Yellow fail, the Orange binding is added with the negative failure
         ' text.
-        If (Not validCtDictionary(tagArray(2)) AndAlso Not validCtDictionary(tagArray(1))) Then
-            Dim pt As ChannelData = GetChannelData(measureData, tagArray(2))
+        If (Not validCtDictionary(tagArray(tagVkoGroup2Index)) AndAlso Not validCtDictionary(tagArray(tagSpecIndex))) Then
+            Dim pt As ChannelData = GetChannelData(measureData, tagArray(tagVkoGroup2Index))
             AppendChannelBinding(contamComment1, pt.Info.ChannelBinding1, serieValues.FailureNeg)
             AppendChannelBinding(contamComment2, pt.Info.ChannelBinding2, serieValues.FailureNeg)
         End If
@@ -490,13 +490,13 @@ Partial Public Class Calculator
             ' A valid Yellow clears the result flag. Unless the samples are Group1 only, the
             ' comment switches to the VKO text. It becomes contamination again only when Green
             ' also fails.
-            If (validCtDictionary(tagArray(1))) Then
+            If (validCtDictionary(tagArray(tagSpecIndex))) Then
                 is3rd = False 'тональное различие, не должно отображаться в результате
                 If (bm <> BiomaterialStatus.Group1) Then
                     cmntEng = serieValues.BminusVKOCommentEng
                     cmntRus = serieValues.BminusVKOCommentRus
                     'если загрязнение в Г, то оно всплывет (NB!)
-                    If (Not validCtDictionary(tagArray(0))) Then
+                    If (Not validCtDictionary(tagArray(tagVkoGroup1Index))) Then
                         is3rd = True
                     Else
                         ' The VKO comment is then shown without a channel list.
@@ -521,12 +521,12 @@ Partial Public Class Calculator
     Public Sub CalculateAdditionalResults(ByVal measureData As MeasureData, ByVal regDict As Dictionary(Of String, LinearRegression), ByVal bm As BiomaterialStatus, ByVal rd As EndResultData)
         ' Yellow is always computed. Green is computed only with Group1 samples, and Orange only
         ' with Group2 samples.
-        rd.AdditionalResults.ResY_CMV = CalculateC(GetChannelData(measureData, tagArray(1)).Ct, regDict(tagArray(1)))
+        rd.AdditionalResults.ResY_CMV = CalculateC(GetChannelData(measureData, tagArray(tagSpecIndex)).Ct, regDict(tagArray(tagSpecIndex)))
         If (0 <> (bm And BiomaterialStatus.Group1)) Then
-            rd.AdditionalResults.ResG_Glob = CalculateC(GetChannelData(measureData, tagArray(0)).Ct, regDict(tagArray(0)))
+            rd.AdditionalResults.ResG_Glob = CalculateC(GetChannelData(measureData, tagArray(tagVkoGroup1Index)).Ct, regDict(tagArray(tagVkoGroup1Index)))
         End If
         If (0 <> (bm And BiomaterialStatus.Group2)) Then
-            rd.AdditionalResults.ResO_VKO = CalculateC(GetChannelData(measureData, tagArray(2)).Ct, regDict(tagArray(2)))
+            rd.AdditionalResults.ResO_VKO = CalculateC(GetChannelData(measureData, tagArray(tagVkoGroup2Index)).Ct, regDict(tagArray(tagVkoGroup2Index)))
         End If
     End Sub
 

@@ -53,7 +53,7 @@ Partial Public Class Calculator
             End If
 
             If (bmGroup And BiomaterialStatus.Group2) <> 0 Then
-                Dim ctVko As Double = GetChannelData(measureData, tagArray(2)).Ct
+                Dim ctVko As Double = GetChannelData(measureData, tagArray(tagVkoGroup2Index)).Ct
                 ' AboveMin (7) is NotDetermined, High and Mid, so only a state of Low or Undefined
                 ' escapes the message. CVKO is passed as both limits.
                 If (CtState.AboveMin And GetCtState(ctVko, serieValues.CVKO, serieValues.CVKO)) <> 0 Then
