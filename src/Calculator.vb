@@ -1,5 +1,5 @@
 Imports CalculationLib
-Imports NumericalMethodsLibrary
+Imports NumericalMethods.Approximation
 
 Partial Public Class Calculator
     Implements ICalculator
