@@ -221,10 +221,10 @@ Partial Public Class Calculator
         MeasureData_Source.RunValues.Green = New RunDataForChannel
         MeasureData_Source.RunValues.Yellow = New RunDataForChannel
         MeasureData_Source.RunValues.Orange = New RunDataForChannel
-        Dim dict As Dictionary(Of String, Object)
+        Dim Thresholds_Source As Dictionary(Of String, Object)
         If context.SourceMeasuredValues.RunValues.ContainsKey("Threashold") Then
             If TypeOf context.SourceMeasuredValues.RunValues("Threashold") Is Dictionary(Of String, Object) Then
-                dict = context.SourceMeasuredValues.RunValues("Threashold")
+                Thresholds_Source = context.SourceMeasuredValues.RunValues("Threashold")
             End If
         End If
         ' A reagent is read only when its key exists and its list is non-empty. Otherwise this
@@ -619,10 +619,10 @@ Partial Public Class Calculator
         MeasureData_PrimaryProcessed.RunValues.Green = New RunDataForChannel
         MeasureData_PrimaryProcessed.RunValues.Yellow = New RunDataForChannel
         MeasureData_PrimaryProcessed.RunValues.Orange = New RunDataForChannel
-        Dim dict_ As Dictionary(Of String, Object)
+        Dim Thresholds_PrimaryProcessed As Dictionary(Of String, Object)
         If context.ProcessedMeasuredValues.RunValues.ContainsKey("Threashold") Then
             If TypeOf context.ProcessedMeasuredValues.RunValues("Threashold") Is Dictionary(Of String, Object) Then
-                dict_ = context.ProcessedMeasuredValues.RunValues("Threashold")
+                Thresholds_PrimaryProcessed = context.ProcessedMeasuredValues.RunValues("Threashold")
             End If
         End If
         ' The processed set is built from ProcessedMeasuredValues by exactly the same rules as
@@ -976,10 +976,10 @@ Partial Public Class Calculator
         MeasureData_SecondProcessed.RunValues.Green = New RunDataForChannel
         MeasureData_SecondProcessed.RunValues.Yellow = New RunDataForChannel
         MeasureData_SecondProcessed.RunValues.Orange = New RunDataForChannel
-        Dim dict__ As Dictionary(Of String, Object)
+        Dim Thresholds_SecondProcessed As Dictionary(Of String, Object)
         If context.FilteredMeasuredValues.RunValues.ContainsKey("Threashold") Then
             If TypeOf context.FilteredMeasuredValues.RunValues("Threashold") Is Dictionary(Of String, Object) Then
-                dict__ = context.FilteredMeasuredValues.RunValues("Threashold")
+                Thresholds_SecondProcessed = context.FilteredMeasuredValues.RunValues("Threashold")
             End If
         End If
         ' The filtered set is built from FilteredMeasuredValues by the same rules as the
