@@ -9,7 +9,8 @@ Partial Public Class Calculator
 
 
     ''' <summary>
-    ''' The specification index 1 sits between the two group indexes.
+    ''' Positions in tagArray: the internal-control channel for Group1 samples (Green), the one
+    ''' for Group2 samples (Orange), and the specific channel (Yellow) that sits between them.
     ''' </summary>
     Private Const tagVkoGroup1Index As Integer = 0
     Private Const tagVkoGroup2Index As Integer = 2
